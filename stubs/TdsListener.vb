@@ -121,14 +121,17 @@ Module TdsListener
             Using r = cmd.ExecuteReader()
                 Do
                     If r.FieldCount > 0 Then
+                        ' Each column is sent as BIGINT (INTN 8), FLOAT (FLTN 8) or NVARCHAR(MAX).
+                        Dim tipos(r.FieldCount - 1) As Byte
                         w.Write(CByte(&H81)) : w.Write(CShort(r.FieldCount))
                         For i = 0 To r.FieldCount - 1
-                            w.Write(0) : w.Write(CShort(1))
                             Select Case Type.GetTypeCode(r.GetFieldType(i))
-                                Case TypeCode.Int16, TypeCode.Int32, TypeCode.Int64 : w.Write(CByte(&H26)) : w.Write(CByte(8))
-                                Case TypeCode.Decimal, TypeCode.Double, TypeCode.Single : w.Write(CByte(&H6D)) : w.Write(CByte(8))
-                                Case Else : w.Write(CByte(&HE7)) : w.Write(UShort.MaxValue) : w.Write(Collation)
+                                Case TypeCode.Int16, TypeCode.Int32, TypeCode.Int64 : tipos(i) = &H26
+                                Case TypeCode.Decimal, TypeCode.Double, TypeCode.Single : tipos(i) = &H6D
+                                Case Else : tipos(i) = &HE7
                             End Select
+                            w.Write(0) : w.Write(CShort(1)) : w.Write(tipos(i))
+                            If tipos(i) = &HE7 Then w.Write(UShort.MaxValue) : w.Write(Collation) Else w.Write(CByte(8))
                             w.Write(CByte(r.GetName(i).Length)) : w.Write(r.GetName(i).ToCharArray())
                         Next
                         Dim filas = 0L
@@ -136,14 +139,14 @@ Module TdsListener
                             w.Write(CByte(&HD1))
                             For i = 0 To r.FieldCount - 1
                                 Dim v = r.GetValue(i)
-                                Select Case Type.GetTypeCode(r.GetFieldType(i))
-                                    Case TypeCode.Int16, TypeCode.Int32, TypeCode.Int64
+                                Select Case tipos(i)
+                                    Case &H26
                                         If IsDBNull(v) Then w.Write(CByte(0)) Else w.Write(CByte(8)) : w.Write(Convert.ToInt64(v))
-                                    Case TypeCode.Decimal, TypeCode.Double, TypeCode.Single
+                                    Case &H6D
                                         If IsDBNull(v) Then w.Write(CByte(0)) Else w.Write(CByte(8)) : w.Write(Convert.ToDouble(v))
                                     Case Else ' NVARCHAR(MAX): total length, one chunk, terminator
-                                        Dim s = Convert.ToString(v, CultureInfo.InvariantCulture)
                                         If IsDBNull(v) Then w.Write(ULong.MaxValue) : Continue For
+                                        Dim s = Convert.ToString(v, CultureInfo.InvariantCulture)
                                         w.Write(CLng(s.Length * 2))
                                         If s <> "" Then w.Write(s.Length * 2) : w.Write(s.ToCharArray())
                                         w.Write(0)
