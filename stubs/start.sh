@@ -6,7 +6,11 @@ cd "$(dirname "$0")"
 PORT=${LANREVAN_PORT:-14330}
 espera() { for _ in $(seq 60); do "$@" && return 0; sleep 1; done; echo "timed out: $*" >&2; return 1; }
 escucha() { (exec 3<>/dev/tcp/127.0.0.1/$PORT) 2>/dev/null; }
-pg_ctlcluster 15 main start >/dev/null 2>&1 || true
+# no server answers (2): one that was killed leaves its lock files behind, naming a PID that may be alive again
+pg_isready -q -h localhost || [ $? -ne 2 ] || {
+  rm -f /var/run/postgresql/.s.PGSQL.5432.lock /var/lib/postgresql/15/main/postmaster.pid
+  pg_ctlcluster 15 main start >&2 || true
+}
 espera pg_isready -q -h localhost
 if [ -z "$(su postgres -c "psql -tAc \"SELECT 1 FROM pg_database WHERE datname='lanrevan'\"")" ]; then
   su postgres -c "psql -q -c \"ALTER USER postgres PASSWORD 'lanrevan'\" -c 'CREATE DATABASE lanrevan'"
