@@ -52,6 +52,8 @@ Public Class LanreVan
 
         Dim SQLMT = New SqlConnection(StringSqlConnection)
         SQLMT.Open()
+        ' SQLMT and OBD are closed in Finally, whether the document is completed or an error propagates.
+        Try
 
         Dim nodoDetalle As XmlNode
 
@@ -467,6 +469,10 @@ Public Class LanreVan
             dr.Close()
         End If
         Return xmldte
+        Finally
+            SQLMT.Close()
+            OBD.Close()
+        End Try
 
     End Function
 
@@ -560,7 +566,7 @@ Public Class LanreVan
             End If
             If Not cDTE Is Nothing Then
                 cDTE.InnerText = Sql2Vb(value, VariantType.String)
-                If cDTE Is "" Then
+                If cDTE.InnerText = "" Then
                     Return True
                 Else
                     Return False

@@ -172,8 +172,17 @@ Public Class LanreVanTests
         Dim xml = Dte("Documento", "")
         Dim fchVenc = xml.SelectSingleNode("//FchVenc")
         fchVenc.ParentNode.RemoveChild(fchVenc)
-        Assert.False(Plugin("E10", "FAC", 33).CompletarXmlPE(xml))
-        Dim servicio = Plugin("E10", "FAC", 33, False)
+        ' In a pool of two connections, a call that keeps one, failed or not, starves the next call.
+        Dim limitada = Conexion & ";Max Pool Size=2;Connect Timeout=3"
+        Dim servicio = Plugin("E10", "FAC", 33)
+        servicio.StringSqlConnection = limitada
+        Assert.False(servicio.CompletarXmlPE(xml))
+        For i = 1 To 2
+            servicio = Plugin("E10", "FAC", 33, False)
+            servicio.StringSqlConnection = limitada
+            Assert.True(servicio.CompletarXmlPE(Dte("Documento", "")))
+        Next
+        servicio = Plugin("E10", "FAC", 33, False)
         servicio.StringSqlConnection = Inalcanzable
         Assert.False(servicio.CompletarXmlPE(Dte("Documento", "")))
     End Sub
