@@ -360,14 +360,14 @@ Public Class LanreVan
                         ' tipodocumentoformula.
                         If porcentajeILA15 > 0 Then
                             Dim tipoImpTotal15 As XmlElement
-                            Dim najaTipoImp15 As XmlElement
+                            Dim tipoImpElem15 As XmlElement
                             Dim tasaImpElem15 As XmlElement
                             Dim totalImp15 As Double
                             Dim montoImp15 As XmlElement
                             tipoImpTotal15 = xmldte.CreateElement("ImptoReten")
-                            najaTipoImp15 = xmldte.CreateElement("TipoImp")
-                            najaTipoImp15.InnerText = "25"
-                            tipoImpTotal15.AppendChild(najaTipoImp15)
+                            tipoImpElem15 = xmldte.CreateElement("TipoImp")
+                            tipoImpElem15.InnerText = "25"
+                            tipoImpTotal15.AppendChild(tipoImpElem15)
                             tasaImpElem15 = xmldte.CreateElement("TasaImp")
                             ' Replacing the comma keeps a dot decimal separator whatever the
                             ' culture, so 20,5 is written as 20.5.
@@ -403,14 +403,14 @@ Public Class LanreVan
                         reader2.Close()
                         If porcentajeILA31 > 0 Then
                             Dim tipoImpTotal31 As XmlElement
-                            Dim najaTipoImp31 As XmlElement
+                            Dim tipoImpElem31 As XmlElement
                             Dim tasaImpElem31 As XmlElement
                             Dim totalImp31 As Double
                             Dim montoImp31 As XmlElement
                             tipoImpTotal31 = xmldte.CreateElement("ImptoReten")
-                            najaTipoImp31 = xmldte.CreateElement("TipoImp")
-                            najaTipoImp31.InnerText = "24"
-                            tipoImpTotal31.AppendChild(najaTipoImp31)
+                            tipoImpElem31 = xmldte.CreateElement("TipoImp")
+                            tipoImpElem31.InnerText = "24"
+                            tipoImpTotal31.AppendChild(tipoImpElem31)
                             tasaImpElem31 = xmldte.CreateElement("TasaImp")
                             tasaImpElem31.InnerText = porcentajeILA31.ToString().Replace(",", ".")
                             tipoImpTotal31.AppendChild(tasaImpElem31)
