@@ -483,8 +483,7 @@ Public Class LanreVan
     Function CompletarXmlPE(ByRef XMLDOCUMENTO As XmlDocument) As Boolean Implements ILanreVan.IServicesPE.CompletarXmlPE
         Dim r As Boolean
         Try
-            Dim retX As XmlDocument
-            retX = AgregarReferencia(XMLDOCUMENTO)
+            AgregarReferencia(XMLDOCUMENTO)
             r = True
         Catch ex As Exception
             r = False
